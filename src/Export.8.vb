@@ -88,7 +88,7 @@ Partial Public Class Export
         Dim objdt As New DataTable
         Dim sCon As String = ""
         If shopID <> -1 Then
-            sCon &= " And ShopID=" & shopID
+            sCon &= " And ot.ShopID=" & shopID
         End If
         ' Transaction ID and computer ID together identify a transaction, so the join matches on
         ' both.
@@ -102,7 +102,7 @@ Partial Public Class Export
         Dim objdt As New DataTable
         Dim sCon As String = ""
         If shopID <> -1 Then
-            sCon &= " And ShopID=" & shopID
+            sCon &= " And ot.ShopID=" & shopID
         End If
         ' Matched per shop and sale date, so a shop is returned if any of its sale dates lacks a
         ' mapping row.

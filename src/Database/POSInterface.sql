@@ -287,3 +287,41 @@ SELECT * FROM sap_document WHERE DocumentTypeID = 25 AND TransferSmallAmount <> 
 -- Stock counts for expense (type 30).
 CREATE VIEW sap_countstockforexpense AS
 SELECT * FROM sap_document WHERE DocumentTypeID = 30;
+
+-- One row a line of a sale (status 2) or voided (status 4) bill not yet mapped, for each of the
+-- bill's cash or card payments. No productcode: its caller adds one from products.
+CREATE VIEW sap_salereportbybill AS
+SELECT ot.ShopID AS shopid, ot.SaleDate AS saledate, ot.ReceiptID AS receiptid, ot.TransactionID AS transactionid,
+       ot.ComputerID AS computerid, od.OrderDetailID AS orderdetailid, od.ProductID AS productid,
+       od.ProductSetType AS productsettype, od.OrderStatusID AS orderstatusid,
+       CASE ot.TransactionStatusID WHEN 2 THEN 'S' ELSE 'V' END AS transactioncode, pt.PayTypeCode AS paytypecode,
+       od.Amount AS quantity, od.PricePerUnitExcludeVAT AS unit_price_excludevat, od.PricePerUnitIncludeVAT AS rsp_price,
+       od.TotalPriceExcludeVAT AS correct_excludevat, od.VATAmount AS vat_amt, ot.ReceiptSalePrice AS receiptsaleprice
+FROM ordertransaction ot
+INNER JOIN orderdetail od ON od.TransactionID = ot.TransactionID AND od.ComputerID = ot.ComputerID
+INNER JOIN paydetail pd ON pd.TransactionID = ot.TransactionID AND pd.ComputerID = ot.ComputerID AND pd.PayTypeID IN (1, 2)
+INNER JOIN paytype pt ON pt.TypeID = pd.PayTypeID
+LEFT JOIN sap_mappingordertransaction m ON m.transactionid = ot.TransactionID AND m.computerid = ot.ComputerID
+WHERE ot.TransactionStatusID IN (2, 4) AND m.transactionid IS NULL;
+
+-- Day totals of quantity a shop and product, of sale bills whose shop and day are not yet mapped.
+CREATE VIEW sap_salereportbyproduct AS
+SELECT ot.ShopID AS shopid, ot.SaleDate AS saledate, od.ProductID AS productid, p.ProductCode AS productcode,
+       SUM(od.Amount) AS totalamount
+FROM ordertransaction ot
+INNER JOIN orderdetail od ON od.TransactionID = ot.TransactionID AND od.ComputerID = ot.ComputerID
+INNER JOIN products p ON p.ProductID = od.ProductID
+LEFT JOIN sap_mappingsalebyproduct m ON m.shopid = ot.ShopID AND m.saledate = ot.SaleDate
+WHERE ot.TransactionStatusID = 2 AND m.shopid IS NULL
+GROUP BY ot.ShopID, ot.SaleDate, od.ProductID, p.ProductCode;
+
+-- One row a line of a waste bill (status 11) not yet mapped.
+CREATE VIEW sap_wastefinishgood AS
+SELECT ot.TransactionID AS transactionid, ot.ComputerID AS computerid, ot.ShopID AS shopid, ot.SaleDate AS saledate,
+       ot.ReceiptID AS receiptid, ot.DocType AS doctype, od.ProductID AS productid, p.ProductCode AS productcode,
+       od.Amount AS totalamount
+FROM ordertransaction ot
+INNER JOIN orderdetail od ON od.TransactionID = ot.TransactionID AND od.ComputerID = ot.ComputerID
+INNER JOIN products p ON p.ProductID = od.ProductID
+LEFT JOIN sap_mappingfinishwate m ON m.transactionid = ot.TransactionID AND m.computerid = ot.ComputerID
+WHERE ot.TransactionStatusID = 11 AND m.transactionid IS NULL;
