@@ -32,6 +32,11 @@ Public Module Db
         Return Util.List(sql, cnn).Select()
     End Function
 
+    ''' <summary>The first column of a query's rows, as text.</summary>
+    Public Function Column(cnn As MySqlConnection, sql As String) As String()
+        Return Query(cnn, sql).Select(Function(r) CStr(r(0))).ToArray()
+    End Function
+
     Public Function NewFolder() As String
         Dim folder As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
         Directory.CreateDirectory(folder)
@@ -41,6 +46,11 @@ Public Module Db
     ''' <summary>The day's movement file of a shop code, as the exports name it.</summary>
     Public Function MvtFile(folder As String, shopCode As String) As String
         Return folder & "MVT" & shopCode & Date.Now.ToString("yyyyMMdd") & ".txt"
+    End Function
+
+    ''' <summary>A line of a movement file, without its CRLF.</summary>
+    Public Function Tabbed(ParamArray fields() As String) As String
+        Return String.Join(vbTab, fields)
     End Function
 
     ''' <summary>The lines of a file whose every line ends with CRLF, sorted.</summary>

@@ -24,10 +24,6 @@ Public Class ExportDocumentTests
         Return CInt(Query(cnn, "SELECT AlreadyExportToERP FROM document WHERE ShopID=" & shopID & " AND DocumentID=" & docID)(0)(0))
     End Function
 
-    Private Shared Function Tabbed(ParamArray fields() As String) As String
-        Return String.Join(vbTab, fields)
-    End Function
-
     <Fact>
     Public Sub TransferOrderWritesEachShopsApprovedTransfersAndMarksThem()
         Using cnn = Open()
@@ -179,7 +175,7 @@ Public Class ExportDocumentTests
             Assert.True(Export.ResetBatchExportDocument(Util, cnn, 2, #2026-03-01#, #2026-03-31#, resultText), resultText)
 
             For Each table In {"sap_mappingfinishwate", "sap_reportfinishwate", "sap_mappingsalebyproduct", "sap_salereportproductbydate"}
-                Assert.Equal({"2 2026-04-01", "3 2026-03-09"}, Query(cnn, "SELECT CONCAT(shopid,' ',saledate) FROM " & table & " ORDER BY 1").Select(Function(r) CStr(r(0))))
+                Assert.Equal({"2 2026-04-01", "3 2026-03-09"}, Column(cnn, "SELECT CONCAT(shopid,' ',saledate) FROM " & table & " ORDER BY 1"))
             Next
             Assert.Equal({0, 1, 1}, {Exported(cnn, 2, 71), Exported(cnn, 2, 72), Exported(cnn, 3, 73)})
             Assert.True(Export.WasteRowMaterial(Util, cnn, -1, Nothing, Nothing, folder, resultText), resultText)

@@ -48,10 +48,6 @@ Public Class ExportSaleTests
         "TH0408T4|S002|01|S00203260002|20260305|S|1|7.00|K|21.40|0.00|0.00|0||||CUST|001|P202||1|0|20.00|21.40|20.00||0|0.00|I|0.00|20.00|20.00|C|KS00263001|20260305|1.40|0.00||",
         "TH0408T4|S002|01|S00203260003|20260305|V|1|7.00|C|0.00|53.50|0.00|0||||CUST|001|P201||1|0|50.00|53.50|50.00||0|0.00|I|0.00|50.00|50.00|C|VS00263001|20260305|3.50|0.00||"}
 
-    Private Shared Function Column(cnn As MySqlConnection, sql As String) As String()
-        Return Query(cnn, sql).Select(Function(r) CStr(r(0))).ToArray()
-    End Function
-
     <Fact>
     Public Sub SaleByBillWritesTheClosedDaysBillsWithTheirBatchNumbers()
         Using cnn = OpenWithShop()
@@ -160,8 +156,8 @@ Public Class ExportSaleTests
                 Assert.True(Export.SaleByProduct(Util, cnn, 2, Nothing, Nothing, folder, notInOneProductPerOneMaterial, resultText), resultText)
                 Assert.True(Export.SaleByProduct(Util, cnn, 2, Nothing, Nothing, folder, notInOneProductPerOneMaterial, resultText), resultText)
 
-                Dim expected As New List(Of String) From {String.Join(vbTab, "S002", "3", "SD20260305", "P201", "20260305", "5.000", "", "", "", "")}
-                If Not notInOneProductPerOneMaterial Then expected.Add(String.Join(vbTab, "S002", "3", "SD20260305", "P202", "20260305", "1.000", "", "", "", ""))
+                Dim expected As New List(Of String) From {Tabbed("S002", "3", "SD20260305", "P201", "20260305", "5.000", "", "", "", "")}
+                If Not notInOneProductPerOneMaterial Then expected.Add(Tabbed("S002", "3", "SD20260305", "P202", "20260305", "1.000", "", "", "", ""))
                 Assert.Equal(expected, SortedLines(MvtFile(folder, "S002")))
                 Assert.Equal({"2 2026-03-05"}, Column(cnn, "SELECT CONCAT(shopid,' ',saledate) FROM sap_mappingsalebyproduct"))
                 Assert.Empty(Query(cnn, "SELECT * FROM sap_salereportproductbydate WHERE alreadyexporttoerp=0"))
@@ -181,8 +177,8 @@ Public Class ExportSaleTests
 
             Assert.True(Export.WasteFinishGood(Util, cnn, -1, Nothing, Nothing, folder, resultText), resultText)
 
-            Assert.Equal({String.Join(vbTab, "S002", "4", "WF0326/000012", "P201", "20260305", "2.000", "", "", "", ""),
-                          String.Join(vbTab, "S002", "5", "WF0326/000012", "P202", "20260305", "1.500", "", "", "", "")},
+            Assert.Equal({Tabbed("S002", "4", "WF0326/000012", "P201", "20260305", "2.000", "", "", "", ""),
+                          Tabbed("S002", "5", "WF0326/000012", "P202", "20260305", "1.500", "", "", "", "")},
                          SortedLines(MvtFile(folder, "S002")))
             Assert.Equal({"P201 0 1", "P202 1 1"}, Column(cnn, "SELECT CONCAT(productcode,' ',datatype,' ',alreadyexporttoerp) FROM sap_reportfinishwate ORDER BY 1"))
             Assert.Equal({"12 2026-03-05"}, Column(cnn, "SELECT DISTINCT CONCAT(transactionid,' ',saledate) FROM sap_mappingfinishwate"))

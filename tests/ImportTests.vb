@@ -8,10 +8,6 @@ Public Class ImportTests
         Return newID
     End Function
 
-    Private Shared Function Rows(cnn As MySqlConnection, sql As String) As String()
-        Return Query(cnn, sql).Select(Function(r) CStr(r(0))).ToArray()
-    End Function
-
     <Fact>
     Public Sub CreateAndApproveNewDocumentTakesTheNextIDAndNumber()
         Using cnn = Open()
@@ -68,12 +64,12 @@ Public Class ImportTests
             Assert.Equal({"WH01 F005 20260305 MAT101 OLD101 BOX KG 1.0000 10.0000 S002 SL1 REF1 STO1 LW1 1",
                           "WH01 F005 20260305 MAT102 OLD102 BOX PCS 1.0000 2.5000 S002 SL1 REF1 STO1 LW1 1",
                           "WH02 F006 20260306 MAT101 OLD101 BOX KG 1.0000 4.0000 X999 SL2 REF2 STO2 LW2 1"},
-                         Rows(cnn, "SELECT CONCAT_WS(' ',WHCode,ShopCode,DocumentDate,MaterialCode,MaterialCodeOld,SaleUnitName,BaseUnitName,Per,Quantity,ToShopCode,StorageLocaion,RefDoc,STO,LoadingWH,AlreadyExporttoERP) FROM sap_mvto ORDER BY 1"))
+                         Column(cnn, "SELECT CONCAT_WS(' ',WHCode,ShopCode,DocumentDate,MaterialCode,MaterialCodeOld,SaleUnitName,BaseUnitName,Per,Quantity,ToShopCode,StorageLocaion,RefDoc,STO,LoadingWH,AlreadyExporttoERP) FROM sap_mvto ORDER BY 1"))
             Assert.Equal({"1 1 3 2 2026-03-06 SAP Doc: WH02 WH02 6 1", "500000 2 3 2 2026-03-05 SAP Doc: WH01 WH01 5 1"},
-                         Rows(cnn, "SELECT CONCAT_WS(' ',DocumentID,ShopID,DocumentTypeID,DocumentStatus,DocumentDate,Remark,InvoiceRef,ToInvID,DocumentNumber) FROM document ORDER BY 1"))
+                         Column(cnn, "SELECT CONCAT_WS(' ',DocumentID,ShopID,DocumentTypeID,DocumentStatus,DocumentDate,Remark,InvoiceRef,ToInvID,DocumentNumber) FROM document ORDER BY 1"))
             Assert.Equal(1, lastID)
             Assert.Equal({"1 101 101 4.0000 4.0000 4.0000 KG 7", "500000 101 101 10.0000 10.0000 10.0000 KG 7", "500000 102 102 2.5000 2.5000 2.5000 PCS 8"},
-                         Rows(cnn, "SELECT CONCAT_WS(' ',DocumentID,ProductID,ProductUnit,ProductAmount,UnitSmallAmount,TransferSmallAmount,UnitName,UnitID) FROM docdetail ORDER BY 1"))
+                         Column(cnn, "SELECT CONCAT_WS(' ',DocumentID,ProductID,ProductUnit,ProductAmount,UnitSmallAmount,TransferSmallAmount,UnitName,UnitID) FROM docdetail ORDER BY 1"))
 
             Using trans = cnn.BeginTransaction()
                 Assert.Equal(0, Import.AutoCreateTransferOrderFromTextFile(Util, cnn, trans, file))
@@ -87,8 +83,8 @@ Public Class ImportTests
             Dim folder As String = NewFolder()
             Dim resultText As String = ""
             Assert.True(Export.TransferOrder(Util, cnn, -1, Nothing, Nothing, folder, resultText), resultText)
-            Assert.Equal({String.Join(vbTab, "S002", "2", "TO0326/000001", "MAT101", "20260305", "10.000", "F005", "", ""),
-                          String.Join(vbTab, "S002", "2", "TO0326/000001", "MAT102", "20260305", "2.500", "F005", "", "")},
+            Assert.Equal({Tabbed("S002", "2", "TO0326/000001", "MAT101", "20260305", "10.000", "F005", "", ""),
+                          Tabbed("S002", "2", "TO0326/000001", "MAT102", "20260305", "2.500", "F005", "", "")},
                          SortedLines(MvtFile(folder, "S002")))
         End Using
     End Sub
@@ -108,9 +104,9 @@ Public Class ImportTests
             End Using
 
             Assert.InRange(docID, 1, 500000)
-            Assert.Equal({docID & " 2 10 2 2026-01-31"}, Rows(cnn, "SELECT CONCAT_WS(' ',DocumentID,ShopID,DocumentTypeID,DocumentStatus,DocumentDate) FROM document"))
+            Assert.Equal({docID & " 2 10 2 2026-01-31"}, Column(cnn, "SELECT CONCAT_WS(' ',DocumentID,ShopID,DocumentTypeID,DocumentStatus,DocumentDate) FROM document"))
             Assert.Equal({docID & " 2 101 12.5000 12.5000 KG 7", docID & " 2 102 3.0000 3.0000 PCS 8"},
-                         Rows(cnn, "SELECT CONCAT_WS(' ',DocumentID,ShopID,ProductID,ProductAmount,UnitSmallAmount,UnitName,UnitID) FROM docdetail ORDER BY ProductID"))
+                         Column(cnn, "SELECT CONCAT_WS(' ',DocumentID,ShopID,ProductID,ProductAmount,UnitSmallAmount,UnitName,UnitID) FROM docdetail ORDER BY ProductID"))
         End Using
     End Sub
 
@@ -127,14 +123,14 @@ Public Class ImportTests
                 Assert.Equal(2, Import.InsertGroupOfDocumentDetail(Util, cnn, trans, group, False))
                 trans.Commit()
             End Using
-            Assert.Equal(expected, Rows(cnn, "SELECT " & columns & " FROM docdetail ORDER BY DocDetailID"))
+            Assert.Equal(expected, Column(cnn, "SELECT " & columns & " FROM docdetail ORDER BY DocDetailID"))
             Assert.Empty(Query(cnn, "SELECT * FROM docdetailtemp"))
 
             Using trans = cnn.BeginTransaction()
                 Import.InsertGroupOfDocumentDetail(Util, cnn, trans, group, True)
                 trans.Commit()
             End Using
-            Assert.Equal(expected, Rows(cnn, "SELECT " & columns & " FROM docdetailtemp ORDER BY DocDetailID"))
+            Assert.Equal(expected, Column(cnn, "SELECT " & columns & " FROM docdetailtemp ORDER BY DocDetailID"))
         End Using
     End Sub
 
@@ -150,7 +146,7 @@ Public Class ImportTests
             End Using
 
             Assert.Equal({"9 2 2 4 2026-03-05 10:30:00", "10 2 1 0", "9 3 1 0"},
-                         Rows(cnn, "SELECT CONCAT_WS(' ',DocumentID,ShopID,DocumentStatus,ApproveBy,ApproveDate) FROM document ORDER BY ShopID,DocumentID"))
+                         Column(cnn, "SELECT CONCAT_WS(' ',DocumentID,ShopID,DocumentStatus,ApproveBy,ApproveDate) FROM document ORDER BY ShopID,DocumentID"))
         End Using
     End Sub
 
@@ -175,8 +171,8 @@ Public Class ImportTests
             Assert.Equal({8, 9, 3}, numbers)
             Assert.Equal({2026, 3}, {docYear, docMonth})
             Assert.Equal({"2 3 0 2026 3 10", "2 3 1 2026 3 3"},
-                         Rows(cnn, "SELECT CONCAT_WS(' ',ShopID,DocType,IsDocumentOrBatch,DocumentYear,DocumentMonth,MaxDocumentNumber) FROM maxdocumentnumber ORDER BY 1"))
-            Assert.Equal({"2026 3 10"}, Rows(cnn, "SELECT CONCAT_WS(' ',DocumentYear,DocumentMonth,DocumentNumber) FROM document WHERE DocumentID=6"))
+                         Column(cnn, "SELECT CONCAT_WS(' ',ShopID,DocType,IsDocumentOrBatch,DocumentYear,DocumentMonth,MaxDocumentNumber) FROM maxdocumentnumber ORDER BY 1"))
+            Assert.Equal({"2026 3 10"}, Column(cnn, "SELECT CONCAT_WS(' ',DocumentYear,DocumentMonth,DocumentNumber) FROM document WHERE DocumentID=6"))
         End Using
     End Sub
 
