@@ -26,15 +26,13 @@ Public Class ExportDocumentTests
 
     <Fact>
     Public Sub TransferOrderWritesEachShopsApprovedTransfersAndMarksThem()
-        Using cnn = Open()
-            Level(cnn, 2, "S002", 1, 1) : Level(cnn, 3, "S003") : Level(cnn, 10, "WH10")
-            DocType(cnn, 3, 2, "TO") : DocType(cnn, 3, 3, "TO")
-            Insert(cnn, "materials", "MaterialID,MaterialCode", 101, "MAT101")
-            Insert(cnn, "materials", "MaterialID,MaterialCode", 102, "MAT102")
-            Doc(cnn, 2, 11, 3, 5, #2026-03-05#) : Doc(cnn, 2, 12, 3, 6, #2026-03-06#) : Doc(cnn, 3, 13, 3, 7, #2026-03-06#)
+        Using cnn = OpenWithShops()
+            Level(cnn, 4, "S004")
+            DocType(cnn, 3, 2, "TO") : DocType(cnn, 3, 4, "TO")
+            Doc(cnn, 2, 11, 3, 5, #2026-03-05#) : Doc(cnn, 2, 12, 3, 6, #2026-03-06#) : Doc(cnn, 4, 13, 3, 7, #2026-03-06#)
             Line(cnn, 2, 11, 1, 101, "UnitSmallAmount", 10D) : Line(cnn, 2, 11, 2, 102, "UnitSmallAmount", 2.5D)
             Line(cnn, 2, 12, 1, 101, "UnitSmallAmount", 1D) : Line(cnn, 2, 12, 2, 102, "UnitSmallAmount", 1234.5D)
-            Line(cnn, 3, 13, 1, 101, "UnitSmallAmount", 3D)
+            Line(cnn, 4, 13, 1, 101, "UnitSmallAmount", 3D)
             Dim folder As String = NewFolder()
             Dim resultText As String = ""
 
@@ -46,7 +44,7 @@ Public Class ExportDocumentTests
                 Tabbed("S002", "2", "TO0326/000006", "MAT101", "20260306", "1.000", "WH10", "", ""),
                 Tabbed("S002", "2", "TO0326/000006", "MAT102", "20260306", "1234.500", "WH10", "", "")}
             Assert.Equal(expected, SortedLines(MvtFile(folder, "S002")))
-            Assert.Equal("", File.ReadAllText(MvtFile(folder, "S003")))
+            Assert.Equal("", File.ReadAllText(MvtFile(folder, "S004")))
             Assert.Equal(3, Query(cnn, "SELECT * FROM document WHERE AlreadyExportToERP=1").Length)
 
             Assert.True(Export.TransferOrder(Util, cnn, -1, Nothing, Nothing, folder, resultText), resultText)
