@@ -70,7 +70,7 @@ Partial Public Class Export
                 lstData.Add(objData)
                 iCount = iCount + 1
                 strSQLInsert.Append("insert into sap_salereportproductbydate(shopid,saledate,productid,productcode,totalamount)")
-                strSQLInsert.Append("values(" & dt.Rows(i).Item("ShopID") & "," & FormatDate(CDate(dt.Rows(i).Item("saledate"))) & "," & dt.Rows(i).Item("productid") & ",'" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(dt.Rows(i).Item("productcode").ToString()) & "'," & dt.Rows(i).Item("totalamount") & ");")
+                strSQLInsert.Append("values(" & dt.Rows(i).Item("ShopID") & "," & FormatDate(CDate(dt.Rows(i).Item("saledate"))) & "," & dt.Rows(i).Item("productid") & ",'" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(dt.Rows(i).Item("productcode").ToString()) & "'," & CDec(dt.Rows(i).Item("totalamount")).ToString(ci) & ");")
 
                 ' The inserts go out in batches of 1000 statements. The last partial batch is sent
                 ' after the loop.
@@ -131,7 +131,7 @@ Partial Public Class Export
                 saledate1 = dt.Rows(i).Item("saledate")
 
                 strSQLInsert1.Append("insert into sap_reportfinishwate(transactionid,computerid,shopid,area_code,saledate,saledatetext,receiptnumber,productid,productcode,totalamount,datatype)")
-                strSQLInsert1.Append("values(" & dt.Rows(i).Item("transactionid") & "," & dt.Rows(i).Item("computerid") & "," & dt.Rows(i).Item("shopid") & ",'" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(shopcode) & "'," & FormatDate(saledate1) & ",'" & saledate1.ToString("yyyyMMdd", ci) & "','" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(receiptnumber & "") & "'," & dt.Rows(i).Item("productid") & ",'" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(dt.Rows(i).Item("productcode").ToString()) & "'," & dt.Rows(i).Item("totalamount") & "," & dt.Rows(i).Item("datatype") & ");")
+                strSQLInsert1.Append("values(" & dt.Rows(i).Item("transactionid") & "," & dt.Rows(i).Item("computerid") & "," & dt.Rows(i).Item("shopid") & ",'" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(shopcode) & "'," & FormatDate(saledate1) & ",'" & saledate1.ToString("yyyyMMdd", ci) & "','" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(receiptnumber & "") & "'," & dt.Rows(i).Item("productid") & ",'" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(dt.Rows(i).Item("productcode").ToString()) & "'," & CDec(dt.Rows(i).Item("totalamount")).ToString(ci) & "," & dt.Rows(i).Item("datatype") & ");")
 
             Next
 

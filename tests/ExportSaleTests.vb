@@ -186,6 +186,29 @@ Public Class ExportSaleTests
     End Sub
 
     <Fact>
+    Public Sub SaleByProductAndWasteFinishGoodStageFractionsUnderACommaCulture()
+        Using cnn = OpenWithShop()
+            DocType(cnn, 8, 2, "WF")
+            Bill(cnn, 1, 2, #2026-03-05#, 0D, 0D)
+            Item(cnn, 1, 1, 201, 2.5D, 0D, 0D, 0D, 0D)
+            Bill(cnn, 12, 11, #2026-03-05#, 0D, 0D, docType:=8)
+            Item(cnn, 12, 1, 202, 1.5D, 0D, 0D, 0D, 0D)
+            Dim resultText As String = ""
+            Dim culture = Globalization.CultureInfo.CurrentCulture
+            Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            Try
+                Assert.True(Export.SaleByProduct(Util, cnn, 2, Nothing, Nothing, NewFolder(), False, resultText), resultText)
+                Assert.True(Export.WasteFinishGood(Util, cnn, 2, Nothing, Nothing, NewFolder(), resultText), resultText)
+            Finally
+                Globalization.CultureInfo.CurrentCulture = culture
+            End Try
+
+            Assert.Equal({"201 2.5000"}, Column(cnn, "SELECT CONCAT_WS(' ',productid,totalamount) FROM sap_salereportproductbydate"))
+            Assert.Equal({"202 1.5000"}, Column(cnn, "SELECT CONCAT_WS(' ',productid,totalamount) FROM sap_reportfinishwate"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SaleByBillOfNoClosedDayMakesNoFile()
         Using cnn = OpenWithShop()
             Bill(cnn, 1, 2, #2026-03-06#, 7D, 107D)
