@@ -461,7 +461,7 @@ Public Class Import
                             ' to productamount, unitsmallamount and transfersmallamount alike.
                             For j = 0 To sqldetail.Rows.Count - 1
                                 insertsqldetail.Append("insert into docdetail(docdetailid,documentid,shopid,productid,productunit,productamount,productdiscount,unitName,unitsmallamount,transfersmallamount,unitid,defaultincompare)")
-                                insertsqldetail.Append("values(" & j + 1 & "," & documentID & "," & productlevelIDMove & "," & sqldetail.Rows(j).Item("materialid") & "," & sqldetail.Rows(j).Item("materialid") & "," & sqldetail.Rows(j).Item("quantity") & ",0,'" & EscapeSqlText(sqldetail.Rows(j).Item("baseunitname")) & "'," & sqldetail.Rows(j).Item("quantity") & "," & sqldetail.Rows(j).Item("quantity") & "," & sqldetail.Rows(j).Item("UnitSmallID") & "," & sqldetail.Rows(j).Item("defaultincompare") & ");")
+                                insertsqldetail.Append("values(" & j + 1 & "," & documentID & "," & productlevelIDMove & "," & sqldetail.Rows(j).Item("materialid") & "," & sqldetail.Rows(j).Item("UnitSmallID") & "," & sqldetail.Rows(j).Item("quantity") & ",0,'" & EscapeSqlText(sqldetail.Rows(j).Item("baseunitname")) & "'," & sqldetail.Rows(j).Item("quantity") & "," & sqldetail.Rows(j).Item("quantity") & "," & sqldetail.Rows(j).Item("UnitSmallID") & "," & sqldetail.Rows(j).Item("defaultincompare") & ");")
 
                             Next
                             sql = insertsqldetail.ToString
@@ -553,7 +553,7 @@ Public Class Import
                 'insert into docdetail
                 For j = 0 To sqldetail.Rows.Count - 1
                     insertsqldetail.Append("insert into docdetail(docdetailid,documentid,shopid,productid,productunit,productamount,unitName,unitsmallamount,transfersmallamount,unitid,defaultincompare)")
-                    insertsqldetail.Append("values(" & j + 1 & "," & documentID & "," & productlevelid.Rows(0).Item("productlevelid") & "," & sqldetail.Rows(j).Item("materialid") & "," & sqldetail.Rows(j).Item("materialid") & "," & sqldetail.Rows(j).Item("quantity") & ",'" & EscapeSqlText(sqldetail.Rows(j).Item("baseunitname")) & "'," & sqldetail.Rows(j).Item("quantity") & "," & sqldetail.Rows(j).Item("quantity") & "," & sqldetail.Rows(j).Item("UnitSmallID") & "," & sqldetail.Rows(j).Item("defaultincompare") & ");")
+                    insertsqldetail.Append("values(" & j + 1 & "," & documentID & "," & productlevelid.Rows(0).Item("productlevelid") & "," & sqldetail.Rows(j).Item("materialid") & "," & sqldetail.Rows(j).Item("UnitSmallID") & "," & sqldetail.Rows(j).Item("quantity") & ",'" & EscapeSqlText(sqldetail.Rows(j).Item("baseunitname")) & "'," & sqldetail.Rows(j).Item("quantity") & "," & sqldetail.Rows(j).Item("quantity") & "," & sqldetail.Rows(j).Item("UnitSmallID") & "," & sqldetail.Rows(j).Item("defaultincompare") & ");")
                 Next
                 sql = insertsqldetail.ToString
                 objDB.sqlExecute(sql, objCnn, objTrans)

@@ -68,7 +68,7 @@ Public Class ImportTests
             Assert.Equal({"1 1 3 2 2026-03-06 SAP Doc: WH02 WH02 6 1", "500000 2 3 2 2026-03-05 SAP Doc: WH01 WH01 5 1"},
                          Column(cnn, "SELECT CONCAT_WS(' ',DocumentID,ShopID,DocumentTypeID,DocumentStatus,DocumentDate,Remark,InvoiceRef,ToInvID,DocumentNumber) FROM document ORDER BY 1"))
             Assert.Equal(1, lastID)
-            Assert.Equal({"1 101 101 4.0000 4.0000 4.0000 KG 7", "500000 101 101 10.0000 10.0000 10.0000 KG 7", "500000 102 102 2.5000 2.5000 2.5000 PCS 8"},
+            Assert.Equal({"1 101 7 4.0000 4.0000 4.0000 KG 7", "500000 101 7 10.0000 10.0000 10.0000 KG 7", "500000 102 8 2.5000 2.5000 2.5000 PCS 8"},
                          Column(cnn, "SELECT CONCAT_WS(' ',DocumentID,ProductID,ProductUnit,ProductAmount,UnitSmallAmount,TransferSmallAmount,UnitName,UnitID) FROM docdetail ORDER BY 1"))
 
             Using trans = cnn.BeginTransaction()
@@ -105,8 +105,8 @@ Public Class ImportTests
 
             Assert.InRange(docID, 1, 500000)
             Assert.Equal({docID & " 2 10 2 2026-01-31"}, Column(cnn, "SELECT CONCAT_WS(' ',DocumentID,ShopID,DocumentTypeID,DocumentStatus,DocumentDate) FROM document"))
-            Assert.Equal({docID & " 2 101 12.5000 12.5000 KG 7", docID & " 2 102 3.0000 3.0000 PCS 8"},
-                         Column(cnn, "SELECT CONCAT_WS(' ',DocumentID,ShopID,ProductID,ProductAmount,UnitSmallAmount,UnitName,UnitID) FROM docdetail ORDER BY ProductID"))
+            Assert.Equal({docID & " 2 101 7 12.5000 12.5000 KG 7", docID & " 2 102 8 3.0000 3.0000 PCS 8"},
+                         Column(cnn, "SELECT CONCAT_WS(' ',DocumentID,ShopID,ProductID,ProductUnit,ProductAmount,UnitSmallAmount,UnitName,UnitID) FROM docdetail ORDER BY ProductID"))
         End Using
     End Sub
 
