@@ -66,6 +66,8 @@ Partial Public Class Export
         Dim StrBaht As New Text.StringBuilder
         Dim dateOnlyForCcase As Date = Nothing
         Dim dateOnlyForKcase As Date = Nothing
+        Dim shopOnlyForCcase As Integer = 0
+        Dim shopOnlyForKcase As Integer = 0
         Dim datereportByBill As Date = Nothing
         Dim dateOnlyForVcase As Date = Nothing
         Dim AS400 As Integer = 0
@@ -442,11 +444,12 @@ Partial Public Class Export
                     End If
                 ElseIf dtSap_Order.Rows(i)("transactioncode") = "S" And dtSap_Order.Rows(i)("paytypecode") = "C" Then 'High light
                     ' dateOnlyForCcase starts as Date.MinValue, so the first cash row always opens
-                    ' a new document. After that, each new sale date increments the month's
-                    ' counter and restarts the line count.
-                    If dtSap_Order.Rows(i)("saledate") <> dateOnlyForCcase Then
+                    ' a new document. After that, each new sale date or shop increments that shop's
+                    ' counter for the month and restarts the line count.
+                    If dtSap_Order.Rows(i)("saledate") <> dateOnlyForCcase Or ot.ShopID <> shopOnlyForCcase Then
                         line_Number_C = 0
                         dateOnlyForCcase = dtSap_Order.Rows(i)("saledate")
+                        shopOnlyForCcase = ot.ShopID
                         objdtRunno = objDB.List("select MaxSDDocumentID from MaxSDDocument where documentyear=" & dateOnlyForCcase.Year & " and documentmonth=" & dateOnlyForCcase.Month & " and SDcode='C' and shopid=" & ot.ShopID, objCnn)
                         If objdtRunno.Rows.Count > 0 Then
                             objDB.sqlExecute("Update MaxSDDocument set MaxSDDocumentID=" & objdtRunno.Rows(0)("MaxSDDocumentID") + 1 & " Where SDCode='C' and documentyear=" & dateOnlyForCcase.Year & " and documentmonth=" & dateOnlyForCcase.Month & " and shopid=" & ot.ShopID, objCnn)
@@ -548,9 +551,10 @@ Partial Public Class Export
                 ElseIf dtSap_Order.Rows(i)("transactioncode") = "S" And dtSap_Order.Rows(i)("paytypecode") = "K" Then 'High light
                     ' Credit rows follow the same rules as cash rows, using their own date, line
                     ' count and SDcode 'K' counter.
-                    If dtSap_Order.Rows(i)("saledate") <> dateOnlyForKcase Then
+                    If dtSap_Order.Rows(i)("saledate") <> dateOnlyForKcase Or ot.ShopID <> shopOnlyForKcase Then
                         line_Number_K = 0
                         dateOnlyForKcase = dtSap_Order.Rows(i)("saledate")
+                        shopOnlyForKcase = ot.ShopID
                         objdtRunno = objDB.List("select MaxSDDocumentID from MaxSDDocument where documentyear=" & dateOnlyForKcase.Year & " and documentmonth=" & dateOnlyForKcase.Month & " and SDcode='K' and shopid=" & ot.ShopID, objCnn)
                         If objdtRunno.Rows.Count > 0 Then
                             objDB.sqlExecute("Update MaxSDDocument set MaxSDDocumentID=" & objdtRunno.Rows(0)("MaxSDDocumentID") + 1 & " Where SDCode='K' And documentyear=" & dateOnlyForKcase.Year & " and documentmonth=" & dateOnlyForKcase.Month & " and shopid=" & ot.ShopID, objCnn)
