@@ -78,11 +78,11 @@ Public Class OrderSpaProductLinkDetail
         End Set
     End Property
 
-    Public Property CommissionPriceVAT() As Integer
+    Public Property CommissionPriceVAT() As Decimal
         Get
-            Return CInt(Me._CommissionPriceVAT)
+            Return Me._CommissionPriceVAT
         End Get
-        Set(ByVal value As Integer)
+        Set(ByVal value As Decimal)
             Me._CommissionPriceVAT = value
         End Set
     End Property
