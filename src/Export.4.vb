@@ -352,7 +352,7 @@ Partial Public Class Export
             where = where & " and shopid=" & shopID
         End If
         Try
-            sqlMaxDoc = "delete from maxsddocument where documentmonth=" & fromDate.Month & where & " ;"
+            sqlMaxDoc = "delete from maxsddocument where documentyear=" & fromDate.Year & " and documentmonth=" & fromDate.Month & where & " ;"
             objDB.sqlExecute(sqlMaxDoc, objCnn)
 
             sqlMaxDoc = "delete from sap_mappingordertransaction where saledate>=" & FormatDate(fromDate) & " and saledate<=" & FormatDate(toDate) & where & " ;"

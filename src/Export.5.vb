@@ -265,10 +265,9 @@ Partial Public Class Export
             DocYear = CInt(Date.Now.ToString("yyyy", CultureInf))
             If YearType = 1 Then DocYear = DocYear + 543
             If dtDoc.Rows.Count > 0 Then
-                ' This branch uses the full four-digit year, while the branch for an existing
-                ' document uses only two digits. YearType 1 adds 543; for example, 2024 becomes
-                ' 2567.
-                DocNumber = dtDocType.Rows(0)("DocumentTypeHeader") + Date.Now.ToString("MM") + DocYear.ToString + "/" + Right(Num.ToString, 6)
+                ' As for an existing document, the year takes its last two digits. YearType 1
+                ' adds 543 first; for example, 2024 becomes 2567 and gives "67".
+                DocNumber = dtDocType.Rows(0)("DocumentTypeHeader") + Date.Now.ToString("MM") + Right(DocYear.ToString, 2) + "/" + Right(Num.ToString, 6)
             Else
                 DocNumber = ""
             End If
