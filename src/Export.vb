@@ -13,7 +13,7 @@ Partial Public Class Export
                                          shopID As Integer, fromDate As Date, _
                                          toDate As Date, currentPath As String, _
                                          ByRef resultText As [String]) As Boolean
-        Dim usCulture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
+        Dim invCulture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
         Dim _DocPath As String = ""
         Dim lstDocument As New List(Of Document)
         Dim tbSetting As New DataTable
@@ -43,7 +43,7 @@ Partial Public Class Export
 
                         ' The file name uses today's date, not the document date, so a run exports
                         ' documents of any date into the current day's file.
-                        _DocPath = "MVT" & GetShopInfo(objDB, objCnn, tbSetting.Rows(d)("ShopID")) & Date.Now.ToString("yyyyMMdd", usCulture)
+                        _DocPath = "MVT" & GetShopInfo(objDB, objCnn, tbSetting.Rows(d)("ShopID")) & Date.Now.ToString("yyyyMMdd", invCulture)
 
                         ' Append mode, so every export run that day (all document kinds) for the
                         ' same shop goes into one file. currentPath is joined without a separator,
@@ -66,7 +66,7 @@ Partial Public Class Export
                                         ' digit, exactly three decimals, no grouping. For example,
                                         ' 0.5 gives "0.500" and 1234.5 gives "1234.500".
                                         sw.Write(lstDocument(i).ShopCode.ToString() &
-                                                 vbTab & "2" & vbTab & lstDocument(i).DocumentNumber.ToString() & vbTab & lstDocument(i).DocumentDetails(j).ProductCode.ToString() & vbTab & lstDocument(i).DocumentDate.ToString("yyyyMMdd", usCulture) &
+                                                 vbTab & "2" & vbTab & lstDocument(i).DocumentNumber.ToString() & vbTab & lstDocument(i).DocumentDetails(j).ProductCode.ToString() & vbTab & lstDocument(i).DocumentDate.ToString("yyyyMMdd", invCulture) &
                                                   vbTab & Format(lstDocument(i).DocumentDetails(j).UnitSmallAmount, "###0.000").ToString() & vbTab & lstDocument(i).ToInvCode.ToString() & vbTab & vbTab & vbCrLf)
                                     Next
                                 End If
@@ -100,7 +100,7 @@ Partial Public Class Export
                                          shopID As Integer, fromDate As Date, _
                                          toDate As Date, currentPath As String, _
                                          ByRef resultText As [String]) As Boolean
-        Dim usCulture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
+        Dim invCulture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
         Dim _DocPath As String = ""
         Dim lstDocument As New List(Of Document)
         Dim tbSetting As New DataTable
@@ -127,7 +127,7 @@ Partial Public Class Export
 
                     If lstDocument.Count > 0 Then
 
-                        _DocPath = "MVT" & GetShopInfo(objDB, objCnn, tbSetting.Rows(d)("ShopID")) & Date.Now.ToString("yyyyMMdd", usCulture)
+                        _DocPath = "MVT" & GetShopInfo(objDB, objCnn, tbSetting.Rows(d)("ShopID")) & Date.Now.ToString("yyyyMMdd", invCulture)
 
                         FS = New System.IO.FileStream(currentPath & _DocPath & ".txt", IO.FileMode.Append, IO.FileAccess.Write, IO.FileShare.Write)
                         sw = New StreamWriter(FS)
@@ -145,13 +145,13 @@ Partial Public Class Export
                                     InvRef = GetInvoiceRef(objDB, objCnn, lstDocument(i).DocIDRefShopID, lstDocument(i).DocumentIDRef, 3)
                                     For j As Integer = 0 To lstDocument(i).DocumentDetails.Count - 1
                                         sw.Write(lstDocument(i).ShopCode.ToString() &
-                                                 vbTab & "8" & vbTab & lstDocument(i).DocumentNumber.ToString() & vbTab & lstDocument(i).DocumentDetails(j).ProductCode.ToString() & vbTab & lstDocument(i).DocumentDate.ToString("yyyyMMdd", usCulture) &
+                                                 vbTab & "8" & vbTab & lstDocument(i).DocumentNumber.ToString() & vbTab & lstDocument(i).DocumentDetails(j).ProductCode.ToString() & vbTab & lstDocument(i).DocumentDate.ToString("yyyyMMdd", invCulture) &
                                                   vbTab & Format(lstDocument(i).DocumentDetails(j).TransferSmallAmount - lstDocument(i).DocumentDetails(j).UnitSmallAmount, "###0.000").ToString() & vbTab & lstDocument(i).FromInvCode.ToString() & vbTab & vbTab & vbTab & vbCrLf)
                                     Next
                                 Else
                                     For j As Integer = 0 To lstDocument(i).DocumentDetails.Count - 1
                                         sw.Write(lstDocument(i).ShopCode.ToString() &
-                                                 vbTab & "2" & vbTab & lstDocument(i).DocumentNumber.ToString() & vbTab & lstDocument(i).DocumentDetails(j).ProductCode.ToString() & vbTab & lstDocument(i).DocumentDate.ToString("yyyyMMdd", usCulture) &
+                                                 vbTab & "2" & vbTab & lstDocument(i).DocumentNumber.ToString() & vbTab & lstDocument(i).DocumentDetails(j).ProductCode.ToString() & vbTab & lstDocument(i).DocumentDate.ToString("yyyyMMdd", invCulture) &
                                                   vbTab & Format(lstDocument(i).DocumentDetails(j).TransferSmallAmount - lstDocument(i).DocumentDetails(j).UnitSmallAmount, "###0.000").ToString() & vbTab & lstDocument(i).FromInvCode.ToString() & vbTab & vbTab & vbTab & vbCrLf)
                                     Next
                                 End If
@@ -181,7 +181,7 @@ Partial Public Class Export
                                          shopID As Integer, fromDate As Date, _
                                          toDate As Date, currentPath As String, _
                                          ByRef resultText As [String]) As Boolean
-        Dim usCulture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
+        Dim invCulture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
         Dim _DocPath As String = ""
         Dim lstDocument As New List(Of Document)
         Dim tbSetting As New DataTable
@@ -203,7 +203,7 @@ Partial Public Class Export
                     ' no empty file behind.
                     If lstDocument.Count > 0 Then
 
-                        _DocPath = "MVT" & GetShopInfo(objDB, objCnn, tbSetting.Rows(d)("ShopID")) & Date.Now.ToString("yyyyMMdd", usCulture)
+                        _DocPath = "MVT" & GetShopInfo(objDB, objCnn, tbSetting.Rows(d)("ShopID")) & Date.Now.ToString("yyyyMMdd", invCulture)
 
                         FS = New System.IO.FileStream(currentPath & _DocPath & ".txt", IO.FileMode.Append, IO.FileAccess.Write, IO.FileShare.Write)
                         sw = New StreamWriter(FS)
@@ -215,7 +215,7 @@ Partial Public Class Export
                                     ' The price uses two decimals, while the quantity and amount
                                     ' use three. For example, a price of 12.5 gives "12.50".
                                     sw.Write(lstDocument(i).ShopCode.ToString() &
-                                                 vbTab & "1" & vbTab & lstDocument(i).DocumentNumber.ToString() & vbTab & lstDocument(i).DocumentDetails(j).ProductCode.ToString() & vbTab & lstDocument(i).DocumentDate.ToString("yyyyMMdd", usCulture) &
+                                                 vbTab & "1" & vbTab & lstDocument(i).DocumentNumber.ToString() & vbTab & lstDocument(i).DocumentDetails(j).ProductCode.ToString() & vbTab & lstDocument(i).DocumentDate.ToString("yyyyMMdd", invCulture) &
                                                   vbTab & Format(lstDocument(i).DocumentDetails(j).UnitSmallAmount, "###0.000").ToString() & vbTab & vbTab & Format(lstDocument(i).DocumentDetails(j).ProductPricePerUnit, "###0.00").ToString() & vbTab & Format(lstDocument(i).DocumentDetails(j).ProductAmount, "###0.000").ToString() & vbTab & _
                                                   lstDocument(i).DocumentDetails(j).UnitName.ToString() & vbCrLf)
                                 Next
@@ -245,7 +245,7 @@ Partial Public Class Export
                                          shopID As Integer, fromDate As Date, _
                                          toDate As Date, currentPath As String, _
                                          ByRef resultText As [String]) As Boolean
-        Dim usCulture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
+        Dim invCulture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
         Dim _DocPath As String = ""
         Dim lstDocument As New List(Of Document)
         Dim tbSetting As New DataTable
@@ -265,7 +265,7 @@ Partial Public Class Export
 
                     If lstDocument.Count > 0 Then
 
-                        _DocPath = "MVT" & GetShopInfo(objDB, objCnn, tbSetting.Rows(d)("ShopID")) & Date.Now.ToString("yyyyMMdd", usCulture)
+                        _DocPath = "MVT" & GetShopInfo(objDB, objCnn, tbSetting.Rows(d)("ShopID")) & Date.Now.ToString("yyyyMMdd", invCulture)
 
                         FS = New System.IO.FileStream(currentPath & _DocPath & ".txt", IO.FileMode.Append, IO.FileAccess.Write, IO.FileShare.Write)
                         sw = New StreamWriter(FS)
@@ -279,7 +279,7 @@ Partial Public Class Export
                                     ' gives "2.000" and 8 - 10 gives "-2.000". UnitSmallAmount
                                     ' goes in a later column after two empty fields.
                                     sw.Write(lstDocument(i).ShopCode.ToString() &
-                                                 vbTab & "7" & vbTab & lstDocument(i).DocumentNumber.ToString() & vbTab & lstDocument(i).DocumentDetails(j).ProductCode.ToString() & vbTab & lstDocument(i).DocumentDate.ToString("yyyyMMdd", usCulture) &
+                                                 vbTab & "7" & vbTab & lstDocument(i).DocumentNumber.ToString() & vbTab & lstDocument(i).DocumentDetails(j).ProductCode.ToString() & vbTab & lstDocument(i).DocumentDate.ToString("yyyyMMdd", invCulture) &
                                                   vbTab & Format(lstDocument(i).DocumentDetails(j).ProductDiscount - lstDocument(i).DocumentDetails(j).ProductAmount, "###0.000").ToString() & vbTab & vbTab & vbTab & Format(lstDocument(i).DocumentDetails(j).UnitSmallAmount, "###0.000").ToString() & vbTab & _
                                                   lstDocument(i).DocumentDetails(j).UnitName & vbCrLf)
                                 Next
@@ -309,7 +309,7 @@ Partial Public Class Export
                                          shopID As Integer, fromDate As Date, _
                                          toDate As Date, currentPath As String, _
                                          ByRef resultText As [String]) As Boolean
-        Dim usCulture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
+        Dim invCulture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
         Dim _DocPath As String = ""
         Dim lstDocument As New List(Of Document)
         Dim tbSetting As New DataTable
@@ -329,7 +329,7 @@ Partial Public Class Export
 
                     If lstDocument.Count > 0 Then
 
-                        _DocPath = "MVT" & GetShopInfo(objDB, objCnn, tbSetting.Rows(d)("ShopID")) & Date.Now.ToString("yyyyMMdd", usCulture)
+                        _DocPath = "MVT" & GetShopInfo(objDB, objCnn, tbSetting.Rows(d)("ShopID")) & Date.Now.ToString("yyyyMMdd", invCulture)
 
                         FS = New System.IO.FileStream(currentPath & _DocPath & ".txt", IO.FileMode.Append, IO.FileAccess.Write, IO.FileShare.Write)
                         sw = New StreamWriter(FS)
@@ -343,7 +343,7 @@ Partial Public Class Export
                                     ' 10 is dropped.
                                     If lstDocument(i).DocumentDetails(j).ProductDiscount - lstDocument(i).DocumentDetails(j).ProductAmount > 0 Then
                                         sw.Write(lstDocument(i).ShopCode.ToString() &
-                                                     vbTab & "6" & vbTab & lstDocument(i).DocumentNumber.ToString() & vbTab & lstDocument(i).DocumentDetails(j).ProductCode.ToString() & vbTab & lstDocument(i).DocumentDate.ToString("yyyyMMdd", usCulture) &
+                                                     vbTab & "6" & vbTab & lstDocument(i).DocumentNumber.ToString() & vbTab & lstDocument(i).DocumentDetails(j).ProductCode.ToString() & vbTab & lstDocument(i).DocumentDate.ToString("yyyyMMdd", invCulture) &
                                                       vbTab & Format(lstDocument(i).DocumentDetails(j).ProductDiscount - lstDocument(i).DocumentDetails(j).ProductAmount, "###0.000").ToString() & vbTab & vbTab & vbTab & Format(lstDocument(i).DocumentDetails(j).UnitSmallAmount, "###0.000").ToString() & vbTab & _
                                                       lstDocument(i).DocumentDetails(j).UnitName & vbCrLf)
                                     End If
@@ -374,7 +374,7 @@ Partial Public Class Export
                                              shopID As Integer, fromDate As Date, _
                                              toDate As Date, currentPath As String, _
                                              ByRef resultText As [String]) As Boolean
-        Dim usCulture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
+        Dim invCulture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
         Dim _DocPath As String = ""
         Dim lstDocument As New List(Of Document)
         Dim tbSetting As New DataTable
@@ -396,7 +396,7 @@ Partial Public Class Export
 
                     If lstDocument.Count > 0 Then
 
-                        _DocPath = "MVT" & GetShopInfo(objDB, objCnn, tbSetting.Rows(d)("ShopID")) & Date.Now.ToString("yyyyMMdd", usCulture)
+                        _DocPath = "MVT" & GetShopInfo(objDB, objCnn, tbSetting.Rows(d)("ShopID")) & Date.Now.ToString("yyyyMMdd", invCulture)
 
                         FS = New System.IO.FileStream(currentPath & _DocPath & ".txt", IO.FileMode.Append, IO.FileAccess.Write, IO.FileShare.Write)
                         sw = New StreamWriter(FS)
@@ -409,7 +409,7 @@ Partial Public Class Export
                                     ' are still covered by the strCond executed after the file
                                     ' closes.
                                     sw.Write(lstDocument(i).ShopCode.ToString() &
-                                               vbTab & "5" & vbTab & lstDocument(i).DocumentNumber.ToString() & vbTab & lstDocument(i).DocumentDetails(j).ProductCode.ToString() & vbTab & lstDocument(i).DocumentDate.ToString("yyyyMMdd", usCulture) &
+                                               vbTab & "5" & vbTab & lstDocument(i).DocumentNumber.ToString() & vbTab & lstDocument(i).DocumentDetails(j).ProductCode.ToString() & vbTab & lstDocument(i).DocumentDate.ToString("yyyyMMdd", invCulture) &
                                                 vbTab & Format(lstDocument(i).DocumentDetails(j).UnitSmallAmount, "###0.000").ToString() & vbTab & vbTab & vbTab & vbTab & vbCrLf)
                                 Next
                             End If
