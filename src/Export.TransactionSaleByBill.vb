@@ -57,9 +57,9 @@ Partial Public Class Export
         Dim BatchNumber As String = ""
         Dim ShopCode As String = ""
         Dim Ref_Batch As String = ""
-        Dim situation As Integer
-        Dim situation_K As Integer
-        Dim strNo As Integer
+        Dim runNo_C As Integer
+        Dim runNo_K As Integer
+        Dim runNo_V As Integer
         Dim line_Number_C As Integer = 0
         Dim line_Number_K As Integer = 0
         Dim line_Number As Integer = 0
@@ -70,8 +70,6 @@ Partial Public Class Export
         Dim shopOnlyForKcase As Integer = 0
         Dim datereportByBill As Date = Nothing
         Dim dateOnlyForVcase As Date = Nothing
-        Dim AS400 As Integer = 0
-        Dim GCom As Integer = 0
         Dim tPreviousTransID As Integer = 0
         Dim tPreviousComputerID As Integer = 0
         Dim KActiveTransID As Integer = 0
@@ -396,14 +394,15 @@ Partial Public Class Export
                         BatchNumber = BatchNumber & ("C")
                 End Select
                 ' A void row gets a new document number only when its bill differs from the last
-                ' row handled. Rows of the same bill keep strNo and count their line on.
+                ' row handled. Rows of the same bill keep runNo_V and count their line on.
                 dateOnlyForVcase = dtSap_Order.Rows(i)("saledate")
                 If dtSap_Order.Rows(i)("transactioncode") = "V" Then
-                    ' AS400 and GCom are also set by the cash and credit branches. "Same bill"
-                    ' here therefore means the same bill as the last exported row of any kind.
-                    If ot.TransactionID = AS400 And ot.ComputerID = GCom Then
+                    ' tPreviousTransID and tPreviousComputerID are also set by the cash and credit
+                    ' branches. "Same bill" here therefore means the same bill as the last exported
+                    ' row of any kind.
+                    If ot.TransactionID = tPreviousTransID And ot.ComputerID = tPreviousComputerID Then
                         line_Number = line_Number + 1
-                        BatchNumber = BatchNumber & strNo.ToString().PadLeft(3, "0"c)
+                        BatchNumber = BatchNumber & runNo_V.ToString().PadLeft(3, "0"c)
                     Else
                         ' Counters live in MaxSDDocument, one per shop, year, month and SDcode.
                         ' When a month has no row yet, the row is inserted with 1 and 1 is used.
@@ -414,29 +413,29 @@ Partial Public Class Export
                             objDB.sqlExecute("Update MaxSDDocument set MaxSDDocumentID=" & objdtRunno.Rows(0)("MaxSDDocumentID") + 1 & " Where SDCode='V' and documentyear=" & dateOnlyForVcase.Year & " and documentmonth=" & dateOnlyForVcase.Month & "  and shopid=" & ot.ShopID, objCnn)
                             objdtRunno = objDB.List("select MaxSDDocumentID from MaxSDDocument where documentyear=" & dateOnlyForVcase.Year & " and documentmonth=" & dateOnlyForVcase.Month & " and SDcode='V' and shopid=" & ot.ShopID, objCnn)
                             If Not IsDBNull(objdtRunno.Rows(0)("MaxSDDocumentID")) Then
-                                strNo = objdtRunno.Rows(0)("MaxSDDocumentID")
+                                runNo_V = objdtRunno.Rows(0)("MaxSDDocumentID")
                             Else
-                                strNo = 1
+                                runNo_V = 1
                             End If
                         Else
                             objDB.sqlExecute("Insert into MaxSDDocument(documentyear,documentmonth,MaxSDDocumentID,SDcode,shopid)values(" & dateOnlyForVcase.Year & "," & dateOnlyForVcase.Month & ",1,'V'," & ot.ShopID & ");", objCnn)
-                            strNo = 1
+                            runNo_V = 1
                         End If
                         line_Number = 1
                         CActiveTransID = ot.TransactionID
                         CActiveComputerID = ot.ComputerID
                         KActiveTransID = ot.TransactionID
                         KActiveComputerID = ot.ComputerID
-                        AS400 = ot.TransactionID
-                        GCom = ot.ComputerID
-                        BatchNumber = BatchNumber & strNo.ToString().PadLeft(3, "0"c)
+                        tPreviousTransID = ot.TransactionID
+                        tPreviousComputerID = ot.ComputerID
+                        BatchNumber = BatchNumber & runNo_V.ToString().PadLeft(3, "0"c)
                     End If
                     ot.Line = line_Number.ToString().PadLeft(3, "0"c)
                     Dim dtOrderTransactionFullTaxInvoice As New DataTable
-                    ' At this point AS400 and GCom hold the current bill. A full tax invoice with
-                    ' FullTaxStatus 2 makes its number the reference. Otherwise the reference
-                    ' stays empty.
-                    dtOrderTransactionFullTaxInvoice = objDB.List("select * from ordertransactionfulltaxinvoice where  transactionid=" & AS400 & " and computerid=" & GCom & " and FullTaxStatus=2", objCnn)
+                    ' At this point tPreviousTransID and tPreviousComputerID hold the current bill.
+                    ' A full tax invoice with FullTaxStatus 2 makes its number the reference.
+                    ' Otherwise the reference stays empty.
+                    dtOrderTransactionFullTaxInvoice = objDB.List("select * from ordertransactionfulltaxinvoice where  transactionid=" & tPreviousTransID & " and computerid=" & tPreviousComputerID & " and FullTaxStatus=2", objCnn)
                     If dtOrderTransactionFullTaxInvoice.Rows.Count > 0 Then
                         ot.Ref_Batch = GetFullNumber(objDB, objCnn, "", ShopCode, dtOrderTransactionFullTaxInvoice.Rows(0)("InvoiceDate"), dtOrderTransactionFullTaxInvoice.Rows(0)("receiptid"))
                     Else
@@ -455,14 +454,14 @@ Partial Public Class Export
                             objDB.sqlExecute("Update MaxSDDocument set MaxSDDocumentID=" & objdtRunno.Rows(0)("MaxSDDocumentID") + 1 & " Where SDCode='C' and documentyear=" & dateOnlyForCcase.Year & " and documentmonth=" & dateOnlyForCcase.Month & " and shopid=" & ot.ShopID, objCnn)
                             objdtRunno = objDB.List("select MaxSDDocumentID from MaxSDDocument where documentyear=" & dateOnlyForCcase.Year & " and documentmonth=" & dateOnlyForCcase.Month & " and SDcode='C' and shopid=" & ot.ShopID, objCnn)
                             If Not IsDBNull(objdtRunno.Rows(0)("MaxSDDocumentID")) Then
-                                situation = objdtRunno.Rows(0)("MaxSDDocumentID")
+                                runNo_C = objdtRunno.Rows(0)("MaxSDDocumentID")
 
                             Else
-                                situation = 1
+                                runNo_C = 1
                             End If
                         Else
                             objDB.sqlExecute("Insert into MaxSDDocument(documentyear,documentmonth,MaxSDDocumentID,SDcode,shopid)values(" & dateOnlyForCcase.Year & "," & dateOnlyForCcase.Month & ",1,'C'," & ot.ShopID & ");", objCnn)
-                            situation = 1
+                            runNo_C = 1
                         End If
                     Else
                         ' After 150 lines the document is full. A new bill then opens the next
@@ -479,14 +478,14 @@ Partial Public Class Export
 
                                     objdtRunno = objDB.List("select MaxSDDocumentID from MaxSDDocument where documentyear=" & dateOnlyForCcase.Year & " and documentmonth=" & dateOnlyForCcase.Month & " and SDcode='C' and shopid=" & ot.ShopID, objCnn)
                                     If Not IsDBNull(objdtRunno.Rows(0)("MaxSDDocumentID")) Then
-                                        situation = objdtRunno.Rows(0)("MaxSDDocumentID")
+                                        runNo_C = objdtRunno.Rows(0)("MaxSDDocumentID")
 
                                     Else
-                                        situation = 1
+                                        runNo_C = 1
                                     End If
                                 Else
                                     objDB.sqlExecute("Insert into MaxSDDocument(documentyear,documentmonth,MaxSDDocumentID,SDcode,shopid)values(" & dateOnlyForCcase.Year & "," & dateOnlyForCcase.Month & ",1,'C'," & ot.ShopID & ");", objCnn)
-                                    situation = 1
+                                    runNo_C = 1
                                 End If
                             Else
                                 line_Number_C = 0
@@ -495,13 +494,13 @@ Partial Public Class Export
                                     objDB.sqlExecute("Update MaxSDDocument set MaxSDDocumentID=" & objdtRunno.Rows(0)("MaxSDDocumentID") + 1 & " Where SDCode='C' and documentyear=" & dateOnlyForCcase.Year & " and documentmonth=" & dateOnlyForCcase.Month & " and shopid=" & ot.ShopID, objCnn)
                                     objdtRunno = objDB.List("select MaxSDDocumentID from MaxSDDocument where documentyear=" & dateOnlyForCcase.Year & " and documentmonth=" & dateOnlyForCcase.Month & " and SDcode='C' and shopid=" & ot.ShopID, objCnn)
                                     If Not IsDBNull(objdtRunno.Rows(0)("MaxSDDocumentID")) Then
-                                        situation = objdtRunno.Rows(0)("MaxSDDocumentID")
+                                        runNo_C = objdtRunno.Rows(0)("MaxSDDocumentID")
                                     Else
-                                        situation = 1
+                                        runNo_C = 1
                                     End If
                                 Else
                                     objDB.sqlExecute("Insert into MaxSDDocument(documentyear,documentmonth,MaxSDDocumentID,SDcode,shopid)values(" & dateOnlyForCcase.Year & "," & dateOnlyForCcase.Month & ",1,'C'," & ot.ShopID & ");", objCnn)
-                                    situation = 1
+                                    runNo_C = 1
                                 End If
                             End If
                         Else
@@ -512,14 +511,14 @@ Partial Public Class Export
                             If objdtRunno.Rows.Count > 0 Then
                                 objdtRunno = objDB.List("select MaxSDDocumentID from MaxSDDocument where documentyear=" & dateOnlyForCcase.Year & " and documentmonth=" & dateOnlyForCcase.Month & " and SDcode='C' and shopid=" & ot.ShopID, objCnn)
                                 If Not IsDBNull(objdtRunno.Rows(0)("MaxSDDocumentID")) Then
-                                    situation = objdtRunno.Rows(0)("MaxSDDocumentID")
+                                    runNo_C = objdtRunno.Rows(0)("MaxSDDocumentID")
 
                                 Else
-                                    situation = 1
+                                    runNo_C = 1
                                 End If
                             Else
                                 objDB.sqlExecute("Insert into MaxSDDocument(documentyear,documentmonth,MaxSDDocumentID,SDcode,shopid)values(" & dateOnlyForCcase.Year & "," & dateOnlyForCcase.Month & ",1,'C'," & ot.ShopID & ");", objCnn)
-                                situation = 1
+                                runNo_C = 1
                             End If
                         End If
                     End If
@@ -542,11 +541,11 @@ Partial Public Class Export
                     CActiveComputerID = ot.ComputerID
                     KActiveTransID = ot.TransactionID
                     KActiveComputerID = ot.ComputerID
-                    AS400 = ot.TransactionID
-                    GCom = ot.ComputerID
+                    tPreviousTransID = ot.TransactionID
+                    tPreviousComputerID = ot.ComputerID
                     ' The running number is padded to three digits. Values above 999 make the
                     ' batch code longer.
-                    BatchNumber = BatchNumber & situation.ToString().PadLeft(3, "0"c)
+                    BatchNumber = BatchNumber & runNo_C.ToString().PadLeft(3, "0"c)
                     ot.Ref_Batch = ""
                 ElseIf dtSap_Order.Rows(i)("transactioncode") = "S" And dtSap_Order.Rows(i)("paytypecode") = "K" Then 'High light
                     ' Credit rows follow the same rules as cash rows, using their own date, line
@@ -560,13 +559,13 @@ Partial Public Class Export
                             objDB.sqlExecute("Update MaxSDDocument set MaxSDDocumentID=" & objdtRunno.Rows(0)("MaxSDDocumentID") + 1 & " Where SDCode='K' And documentyear=" & dateOnlyForKcase.Year & " and documentmonth=" & dateOnlyForKcase.Month & " and shopid=" & ot.ShopID, objCnn)
                             objdtRunno = objDB.List("select MaxSDDocumentID from MaxSDDocument where documentyear=" & dateOnlyForKcase.Year & " and documentmonth=" & dateOnlyForKcase.Month & " and SDcode='K' and shopid=" & ot.ShopID, objCnn)
                             If Not IsDBNull(objdtRunno.Rows(0)("MaxSDDocumentID")) Then
-                                situation_K = objdtRunno.Rows(0)("MaxSDDocumentID")
+                                runNo_K = objdtRunno.Rows(0)("MaxSDDocumentID")
                             Else
-                                situation_K = 1
+                                runNo_K = 1
                             End If
                         Else
                             objDB.sqlExecute("Insert into MaxSDDocument(documentyear,documentmonth,MaxSDDocumentID,SDcode,shopid)values(" & dateOnlyForKcase.Year & "," & dateOnlyForKcase.Month & ",1,'K'," & ot.ShopID & ");", objCnn)
-                            situation_K = 1
+                            runNo_K = 1
                         End If
                     Else
                         ' The same 150-line limit applies: the bill in progress keeps the current
@@ -578,14 +577,14 @@ Partial Public Class Export
                                 If objdtRunno.Rows.Count > 0 Then
                                     objdtRunno = objDB.List("select MaxSDDocumentID from MaxSDDocument where documentyear=" & dateOnlyForKcase.Year & " and documentmonth=" & dateOnlyForKcase.Month & " and SDcode='K' and shopid=" & ot.ShopID, objCnn)
                                     If Not IsDBNull(objdtRunno.Rows(0)("MaxSDDocumentID")) Then
-                                        situation_K = objdtRunno.Rows(0)("MaxSDDocumentID")
+                                        runNo_K = objdtRunno.Rows(0)("MaxSDDocumentID")
 
                                     Else
-                                        situation_K = 1
+                                        runNo_K = 1
                                     End If
                                 Else
                                     objDB.sqlExecute("Insert into MaxSDDocument(documentyear,documentmonth,MaxSDDocumentID,SDcode,shopid)values(" & dateOnlyForKcase.Year & "," & dateOnlyForKcase.Month & ",1,'K'," & ot.ShopID & ");", objCnn)
-                                    situation_K = 1
+                                    runNo_K = 1
                                 End If
                             Else
                                 line_Number_K = 0
@@ -594,13 +593,13 @@ Partial Public Class Export
                                     objDB.sqlExecute("Update MaxSDDocument set MaxSDDocumentID=" & objdtRunno.Rows(0)("MaxSDDocumentID") + 1 & " Where SDCode='K' And documentyear=" & dateOnlyForKcase.Year & " and documentmonth=" & dateOnlyForKcase.Month & " and shopid=" & ot.ShopID, objCnn)
                                     objdtRunno = objDB.List("select MaxSDDocumentID from MaxSDDocument where documentyear=" & dateOnlyForKcase.Year & " and documentmonth=" & dateOnlyForKcase.Month & " and SDcode='K' and shopid=" & ot.ShopID, objCnn)
                                     If Not IsDBNull(objdtRunno.Rows(0)("MaxSDDocumentID")) Then
-                                        situation_K = objdtRunno.Rows(0)("MaxSDDocumentID")
+                                        runNo_K = objdtRunno.Rows(0)("MaxSDDocumentID")
                                     Else
-                                        situation_K = 1
+                                        runNo_K = 1
                                     End If
                                 Else
                                     objDB.sqlExecute("Insert into MaxSDDocument(documentyear,documentmonth,MaxSDDocumentID,SDcode,shopid)values(" & dateOnlyForKcase.Year & "," & dateOnlyForKcase.Month & ",1,'K'," & ot.ShopID & ");", objCnn)
-                                    situation_K = 1
+                                    runNo_K = 1
                                 End If
                             End If
                         Else
@@ -609,13 +608,13 @@ Partial Public Class Export
                             If objdtRunno.Rows.Count > 0 Then
                                 objdtRunno = objDB.List("select MaxSDDocumentID from MaxSDDocument where documentyear=" & dateOnlyForKcase.Year & " and documentmonth=" & dateOnlyForKcase.Month & " and SDcode='K' and shopid=" & ot.ShopID, objCnn)
                                 If Not IsDBNull(objdtRunno.Rows(0)("MaxSDDocumentID")) Then
-                                    situation_K = objdtRunno.Rows(0)("MaxSDDocumentID")
+                                    runNo_K = objdtRunno.Rows(0)("MaxSDDocumentID")
                                 Else
-                                    situation_K = 1
+                                    runNo_K = 1
                                 End If
                             Else
                                 objDB.sqlExecute("Insert into MaxSDDocument(documentyear,documentmonth,MaxSDDocumentID,SDcode,shopid)values(" & dateOnlyForKcase.Year & "," & dateOnlyForKcase.Month & ",1,'K'," & ot.ShopID & ");", objCnn)
-                                situation_K = 1
+                                runNo_K = 1
                             End If
                         End If
                     End If
@@ -636,9 +635,9 @@ Partial Public Class Export
                     CActiveComputerID = ot.ComputerID
                     KActiveTransID = ot.TransactionID
                     KActiveComputerID = ot.ComputerID
-                    AS400 = ot.TransactionID
-                    GCom = ot.ComputerID
-                    BatchNumber = BatchNumber & situation_K.ToString().PadLeft(3, "0"c)
+                    tPreviousTransID = ot.TransactionID
+                    tPreviousComputerID = ot.ComputerID
+                    BatchNumber = BatchNumber & runNo_K.ToString().PadLeft(3, "0"c)
                     ot.Ref_Batch = ""
                 End If
                 ' Only pay type C counts as cash. Every other pay type, void rows included, puts
