@@ -142,7 +142,7 @@ Partial Public Class Export
                                 ' still exported.
                                 If PVTarr.GetUpperBound(0) >= 0 Then
 
-                                    InvRef = GetInvoiceRef(objDB, objCnn, lstDocument(i).DocIDRefShopID, lstDocument(i).DocumentIDRef, 3)
+                                    InvRef = GetInvoiceRef(objDB, objCnn, lstDocument(i).DocIDRefShopID, lstDocument(i).DocumentIDRef, DocumentTypeName.TransferOrder)
                                     For j As Integer = 0 To lstDocument(i).DocumentDetails.Count - 1
                                         sw.Write(lstDocument(i).ShopCode.ToString() &
                                                  vbTab & "8" & vbTab & lstDocument(i).DocumentNumber.ToString() & vbTab & lstDocument(i).DocumentDetails(j).ProductCode.ToString() & vbTab & lstDocument(i).DocumentDate.ToString("yyyyMMdd", invCulture) &

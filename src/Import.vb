@@ -453,7 +453,7 @@ Public Class Import
                         'end get
                         If sqldetail.Rows.Count > 0 Then
                             'create and approve document    
-                            CreateAndApproveNewDocument(objDB, objCnn, objTrans, documentID, productlevelIDMove, productlevelIDMove, factorytable.Rows(0).Item("productlevelid"), 0, 3, 2, converdate, 0, 0, 0, 0, "SAP Doc: " & EscapeSqlText(factorytable.Rows(0).Item("whcode")), EscapeSqlText(factorytable.Rows(0).Item("whcode")), FormatDateTime(converdate), 2, FormatDateTime(converdate), 2, 0)
+                            CreateAndApproveNewDocument(objDB, objCnn, objTrans, documentID, productlevelIDMove, productlevelIDMove, factorytable.Rows(0).Item("productlevelid"), 0, Export.DocumentTypeName.TransferOrder, 2, converdate, 0, 0, 0, 0, "SAP Doc: " & EscapeSqlText(factorytable.Rows(0).Item("whcode")), EscapeSqlText(factorytable.Rows(0).Item("whcode")), FormatDateTime(converdate), 2, FormatDateTime(converdate), 2, 0)
                             'end create and approve document
                             'insert into docdetail
                             insertsqldetail = New StringBuilder
