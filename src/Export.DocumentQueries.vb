@@ -65,7 +65,6 @@ Partial Public Class Export
         Dim dStr As String = ""
         Dim SQL As String
         Dim i As Integer
-        Dim d1 As Date
         Dim tmpDoc As Document
         Dim tmpDetail As DocumentDetail
         Dim tmpListDetail As List(Of DocumentDetail)
@@ -156,7 +155,6 @@ Partial Public Class Export
         Dim dStr As String = ""
         Dim SQL As String
         Dim i As Integer
-        Dim d1 As Date
         Dim tmpDoc As Document
         Dim tmpDetail As DocumentDetail
         Dim tmpListDetail As List(Of DocumentDetail)
@@ -253,7 +251,6 @@ Partial Public Class Export
         Dim dtDoc As New DataTable
         Dim DocNumber As String
         Dim DocYear As Integer, DocMonth As String
-        Dim DocDate As Date
 
         ' With DocumentID 0, the next number is MAX + 1 within the current month and year, not the
         ' month and year of any document. With no documents, MAX is null and Num stays 1000001,

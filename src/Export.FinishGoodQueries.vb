@@ -39,7 +39,7 @@ Partial Public Class Export
         Dim objData As Ordertransaction
         Dim saleDate As Date
         Dim lstData As New List(Of Ordertransaction)
-        Dim j, i As Integer
+        Dim i As Integer
         ' -1 means every shop.
         If shopID <> -1 Then
             strWhere = strWhere & " And s.ShopID=" & shopID
@@ -107,7 +107,7 @@ Partial Public Class Export
         Dim objData As Ordertransaction
         Dim saleDate As Date
         Dim lstData As New List(Of Ordertransaction)
-        Dim j, i As Integer
+        Dim i As Integer
         ' The date filter applies only when both dates are set. A Date of Nothing is
         ' DateTime.MinValue. Both ends of the range are included.
         If fromDate <> Nothing And toDate <> Nothing Then

@@ -83,9 +83,8 @@ Partial Public Class Export
         Dim dtTemp As New DataTable
         Dim strSQL As String = ""
         Dim FileName As String = ""
-        Dim i, k As Integer
+        Dim i As Integer
         Dim strInsert As New StringBuilder
-        Dim strValue As String
         Dim totalPromotion As Decimal = 0
         Dim commentPromotion As Decimal = 0
         Dim ProductCode As String = ""
@@ -95,7 +94,6 @@ Partial Public Class Export
         Dim BuyXGetY As String = ""
         Dim saledate As Date = Nothing
         Dim ExportFile As IO.StreamWriter '//write file
-        Dim cur_Area As String
         Dim columnHeader As String = ""
         Dim WhereCondition As String = ""
 

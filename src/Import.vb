@@ -333,15 +333,10 @@ Public Class Import
         Dim myMovementList As New List(Of MaterialTemplate)
         Dim datatable As New DataTable
         Dim documentID As Integer
-        Dim totalrow As Integer
-        Dim productlevelid As Integer
         Dim insertsql As StringBuilder
         Dim insertsqldetail As StringBuilder
-        Dim contact As String
         Dim convertdatestring As Date
         Dim yy, mm, dd As String
-        Dim yyint, mmint, ddint As Integer
-        Dim documentdate As Date
         Dim i As Integer
         Dim productleveltable As DataTable
         Dim factorytable As DataTable
@@ -498,7 +493,6 @@ Public Class Import
         Dim productlevelid As DataTable
         Dim insertsql As StringBuilder
         Dim insertsqldetail As StringBuilder
-        Dim contact As String
         Dim convertdatestring As Date
         Dim i As Integer
         ' There is no existence check, so a missing file throws here.
