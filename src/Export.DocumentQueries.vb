@@ -19,26 +19,26 @@ Partial Public Class Export
     ''' </summary>
     Public Shared Function ResetBatchExportDocument(ByVal objDB As CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal shopID As Integer, ByVal fromDate As Date, ByVal toDate As Date, ByRef resultText As String) As Boolean
         Dim sqlStr As String = ""
-        Dim sqlString As String = ""
+        Dim strWhere As String = ""
         If shopID <> -1 Then
-            sqlString = sqlString & " and shopid=" & shopID
+            strWhere = strWhere & " and shopid=" & shopID
         End If
         Try
-            sqlStr = "delete from sap_mappingfinishwate where saledate>=" & FormatDate(fromDate) & " and saledate<=" & FormatDate(toDate) & sqlString & " ;"
+            sqlStr = "delete from sap_mappingfinishwate where saledate>=" & FormatDate(fromDate) & " and saledate<=" & FormatDate(toDate) & strWhere & " ;"
             objDB.sqlExecute(sqlStr, objCnn)
 
-            sqlStr = "delete from sap_reportfinishwate where saledate>=" & FormatDate(fromDate) & " and saledate<=" & FormatDate(toDate) & sqlString & " ;"
+            sqlStr = "delete from sap_reportfinishwate where saledate>=" & FormatDate(fromDate) & " and saledate<=" & FormatDate(toDate) & strWhere & " ;"
             objDB.sqlExecute(sqlStr, objCnn)
 
-            sqlStr = "delete from sap_mappingsalebyproduct where saledate>=" & FormatDate(fromDate) & " and saledate<=" & FormatDate(toDate) & sqlString & " ;"
+            sqlStr = "delete from sap_mappingsalebyproduct where saledate>=" & FormatDate(fromDate) & " and saledate<=" & FormatDate(toDate) & strWhere & " ;"
             objDB.sqlExecute(sqlStr, objCnn)
 
-            sqlStr = "delete from sap_salereportproductbydate where saledate>=" & FormatDate(fromDate) & " and saledate<=" & FormatDate(toDate) & sqlString & " ;"
+            sqlStr = "delete from sap_salereportproductbydate where saledate>=" & FormatDate(fromDate) & " and saledate<=" & FormatDate(toDate) & strWhere & " ;"
             objDB.sqlExecute(sqlStr, objCnn)
 
             ' The mapping and report tables filter on saledate, but documents filter on
             ' documentdate. Both use the same inclusive range.
-            sqlStr = "update document set alreadyexporttoerp=0 where documentdate>=" & FormatDate(fromDate) & " and documentdate<=" & FormatDate(toDate) & sqlString & " ;"
+            sqlStr = "update document set alreadyexporttoerp=0 where documentdate>=" & FormatDate(fromDate) & " and documentdate<=" & FormatDate(toDate) & strWhere & " ;"
             objDB.sqlExecute(sqlStr, objCnn)
 
             Return True
@@ -402,15 +402,15 @@ Partial Public Class Export
     ''' Returns an empty string when no document matches or when invoiceref is null.
     ''' </summary>
     Private Shared Function GetInvoiceRef(ByVal objDB As CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal shopID As Integer, ByVal documentID As Integer, ByVal documentTypeID As Integer) As String
-        Dim tmpDB As New Data.DataTable
+        Dim tmpTable As New Data.DataTable
         Dim tmpStr As String = ""
         Dim resultStr As String = ""
 
         tmpStr = "select invoiceref from document where documentid=" & documentID & " and shopid=" & shopID & " and documenttypeid=" & documentTypeID
-        tmpDB = objDB.List(tmpStr, objCnn)
-        If tmpDB.Rows.Count > 0 Then
-            If Not IsDBNull(tmpDB.Rows(0)("invoiceref")) Then
-                resultStr = tmpDB.Rows(0)("invoiceref")
+        tmpTable = objDB.List(tmpStr, objCnn)
+        If tmpTable.Rows.Count > 0 Then
+            If Not IsDBNull(tmpTable.Rows(0)("invoiceref")) Then
+                resultStr = tmpTable.Rows(0)("invoiceref")
             End If
         End If
         Return resultStr

@@ -34,7 +34,7 @@ Partial Public Class Export
         temp = ""
         Dim fs As IO.FileStream
         Dim sw As IO.StreamWriter
-        Dim xx As IO.FileStream
+        Dim okFile As IO.FileStream
         Dim seriesNo As Integer = 0
         Dim referenceNo As String = ""
         Dim saleDate As DateTime = Nothing
@@ -136,7 +136,7 @@ Partial Public Class Export
                 objDB.sqlExecute(sql, objCnn)
             End If
 
-            Dim strSQL_Poc As String = ""
+            Dim strFilter As String = ""
             Dim dtTrans As New DataTable
             Dim oldShopID As Integer = 0
 
@@ -168,10 +168,10 @@ Partial Public Class Export
                     End If
 
                     'Create Detail row
-                    strSQL_Poc = "shopid=" & dt.Rows(k)("shopid") & " and date_created='" & dt.Rows(k)("date_created") & "'"
+                    strFilter = "shopid=" & dt.Rows(k)("shopid") & " and date_created='" & dt.Rows(k)("date_created") & "'"
                     ' The filter is on shopid and date_created, not saledate. Every unexported
                     ' row for that shop and export date goes into this file.
-                    Dim dr() As DataRow = dtTrans.Select(strSQL_Poc)
+                    Dim dr() As DataRow = dtTrans.Select(strFilter)
                     ' True when at least one row matched.
                     If dr.GetUpperBound(0) >= 0 Then
                         For t As Integer = 0 To dr.Length - 1
@@ -382,8 +382,8 @@ Partial Public Class Export
                     sw.Close()
 
                     If IO.File.Exists(currentPath & fileName) Then
-                        xx = New FileStream(currentPath & fileName & ".OK", FileMode.Append, FileAccess.Write, FileShare.Write)
-                        xx.Close()
+                        okFile = New FileStream(currentPath & fileName & ".OK", FileMode.Append, FileAccess.Write, FileShare.Write)
+                        okFile.Close()
                     End If
 
                 Next
