@@ -57,15 +57,17 @@ Public Class ExportSaleTests
 
             Assert.True(Export.SaleByBill(Util, cnn, 2, folder, resultText), resultText)
 
-            Dim expected As String = String.Join(vbCrLf, {Header}.Concat(ThreeBillsLines)) & vbCrLf
-            Assert.Equal(expected, File.ReadAllText(folder & "POSS002.20260305"))
+            ' The sales query orders by bill, not by line, so either line of bill 1 may come first and be 001.
+            Dim swapped = {ThreeBillsLines(1).Replace("|002|SVC|", "|001|SVC|"), ThreeBillsLines(0).Replace("|001|P201|", "|002|P201|")}
+            Dim text As String = File.ReadAllText(folder & "POSS002.20260305")
+            Assert.Contains(text, {ThreeBillsLines, swapped.Concat(ThreeBillsLines.Skip(2))}.Select(Function(l) String.Join(vbCrLf, {Header}.Concat(l)) & vbCrLf))
             Assert.Equal(0, New FileInfo(folder & "POSS002.20260305.OK").Length)
             Assert.Equal({"C 1", "K 1", "V 1"}, Column(cnn, "SELECT CONCAT(SDCode,' ',MaxSDDocumentID) FROM maxsddocument WHERE ShopID=2 AND DocumentYear=2026 AND DocumentMonth=3 ORDER BY 1"))
             Assert.Empty(Query(cnn, "SELECT * FROM sap_salereportbybatch WHERE alreadyexporttoerp=0"))
             Assert.Equal({"1", "2", "3"}, Column(cnn, "SELECT transactionid FROM sap_mappingordertransaction ORDER BY 1"))
 
             Assert.True(Export.SaleByBill(Util, cnn, 2, folder, resultText), resultText)
-            Assert.Equal(expected, File.ReadAllText(folder & "POSS002.20260305"))
+            Assert.Equal(text, File.ReadAllText(folder & "POSS002.20260305"))
         End Using
     End Sub
 
